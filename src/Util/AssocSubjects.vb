@@ -1,0 +1,58 @@
+Namespace Util
+
+    ''' <summary>
+    ''' Equality and sort order depend only on Concept; AssocList never takes part.
+    ''' </summary>
+    Public Class AssocSubjects
+        Implements IComparable
+
+        Private _Concept As Connet.Concept
+        ''' <summary>
+        ''' Created with the instance, so AssocList is never Nothing and callers fill it through the
+        ''' property.
+        ''' </summary>
+        Private _AssocList As ArrayList = New ArrayList()
+        Public Sub New(ByVal Conc As Connet.Concept)
+            _Concept = Conc
+        End Sub
+
+        ''' <summary>
+        ''' Концепт в списке ассоциаций
+        ''' </summary>
+        Public ReadOnly Property Concept() As Connet.Concept
+            Get
+                Return _Concept
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Список ассоциаций
+        ''' </summary>
+        Public ReadOnly Property AssocList() As ArrayList
+            Get
+                Return _AssocList
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Declared Overloads, so calls through an Object reference still reach Object.Equals.
+        ''' </summary>
+        Public Overloads Function Equals(ByVal Obj As Object) As Boolean
+            If TypeOf (Obj) Is AssocSubjects Then
+                Return _Concept.Equals(CObj(DirectCast(Obj, AssocSubjects)._Concept))
+            Else
+                Return False
+            End If
+        End Function
+
+        Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
+            If TypeOf (obj) Is AssocSubjects Then
+                Return _Concept.CompareTo(CObj(DirectCast(obj, AssocSubjects)._Concept))
+            Else
+                ' Any other object, including Nothing, reports this entry as the smaller one.
+                Return -1
+            End If
+        End Function
+
+    End Class
+End Namespace
