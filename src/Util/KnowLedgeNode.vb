@@ -179,7 +179,8 @@ Public Class KnowledgeNode
         _Member.Sort()
         For index = 0 To _Member.Count - 1
             ' Same gap search as for children, but only the last two hex digits of each member
-            ' serial are read.
+            ' serial are read: a member's suffix is FF followed by them, so that no member shares
+            ' its serial with a child.
             srl = Integer.Parse(CType(_Member.Item(index), KnowledgeNode).Serial.Substring(CType(_Member.Item(index), KnowledgeNode).Serial.Length - 2), Globalization.NumberStyles.HexNumber)
             If index <> srl Then
                 fnd = True
@@ -187,7 +188,7 @@ Public Class KnowledgeNode
             End If
         Next
         If Not fnd Then index = _Member.Count
-        Return GetNewSerial(index)
+        Return GetNewSerial(&HFF00 + index)
     End Function
     Public Function IsConcept() As Boolean
         Return TypeOf _Key Is Concept
@@ -385,9 +386,9 @@ Public Class KnowledgeNode
     Public Function ReSave(ByVal Trans As Data.SqlClient.SqlTransaction) As Boolean
         If Not DBDelete(MainModel.Subject.Domain, False, Trans) Then Return False
         If _Parent Is Nothing Then Return True
-        ' Keeps the last three characters of the old serial as the node's own suffix and puts the
+        ' Keeps the last four characters of the old serial as the node's own suffix and puts the
         ' parent's current serial in front.
-        _Serial = _Parent.Serial + _Serial.Substring(_Serial.Length - 3)
+        _Serial = _Parent.Serial + _Serial.Substring(_Serial.Length - 4)
         If Not DBSave(MainModel.Subject.Domain, Trans) Then Return False
         For Each KN As KnowledgeNode In _Children
             If Not KN.ReSave(Trans) Then Return False

@@ -1,0 +1,5 @@
+Public Enum LogicType
+    [Nothing]
+    Exists
+    [And]
+End Enum
