@@ -28,7 +28,7 @@ Public MustInherit Class Meaning
         For Each Obj As Object In Lst
             Str.Add(ShowPart(Obj, WithCode))
         Next
-        Return String.Join(",", Str.ToArray(GetType(String)))
+        Return String.Join(",", CType(Str.ToArray(GetType(String)), String()))
     End Function
     ''' <summary>
     ''' Stores a compound as one row a part, under its name; a row already stored stays. All saves

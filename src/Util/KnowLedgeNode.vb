@@ -485,7 +485,6 @@ Public Class KnowledgeNode
                     Dim EachInCmp As Double = IsObjectRelative(snt, S, Start)
                     If Not NoMatch(EachInCmp) Then
                         InCmp += EachInCmp
-                        MoveToNextMeaning(snt, Start)
                         Fnd = True
                         Exit For
                     End If
