@@ -80,8 +80,7 @@ Public Class JobTests
         Assert.Equal("020000", Root.AddChild("红果汁", True, RedJuice).Serial)
         Assert.Equal("02FF00", Root.AddChild("茶", False, Conc("k12")).Serial)
         Assert.Equal("02FF01", Root.AddChild("果汁", False, Conc("k07")).Serial)
-        ' A compound key associates the node with each of its concepts, once.
-        MainModel.Subject.AddAssoc(Conc("k10"), Node("020000"))
+        ' A compound key associates the node with each of its concepts.
         Assert.Equal(New Object() {Node("020000")}, MainModel.Subject.GetAssoc(Conc("k10")).AssocList.ToArray)
         Assert.Equal(New Object() {Node("020000")}, MainModel.Subject.GetAssoc(Conc("k07")).AssocList.ToArray)
         Assert.Null(MainModel.Subject.GetAssoc(Conc("k12")))

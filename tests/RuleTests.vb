@@ -80,4 +80,17 @@ Public Class RuleTests
         Tree.Root.Insert(2, New KnowledgeNode("02", "根"))
         Assert.Equal("04", Tree.GetRootSerial())
     End Sub
+
+    <Fact>
+    Public Sub AssocObjectReachesEveryConceptOfACompound()
+        Dim Tree As New KnowledgeTree(Nothing)
+        Dim Node As New KnowledgeNode("0000", "主题")
+        Dim Either As New Logic(Nothing, LogicType.Exists, New ArrayList(New Object() {Juice, New MeanBind(Nothing, Red, Apple)}))
+        Tree.AssocObject(New MeanState(Nothing, Drink, Nothing, Either, New ArrayList(New Object() {Slowly})), Node)
+        Tree.AddAssoc(Red, Node)
+        For Each C As Concept In {Drink, Juice, Red, Apple, Slowly}
+            Assert.Equal(New Object() {Node}, Tree.GetAssoc(C).AssocList.ToArray)
+        Next
+        Assert.Null(Tree.GetAssoc(He))
+    End Sub
 End Class
