@@ -46,10 +46,12 @@ Public Class Text
                         Run += 1
                     End While
                     Dim Len As Integer = Run - i
-                    While Len > 1 AndAlso _Domain.GetConcepts(Line.Substring(i, Len)).Count = 0
+                    Dim Found As ArrayList = _Domain.GetConcepts(Line.Substring(i, Len))
+                    While Len > 1 AndAlso Found.Count = 0
                         Len -= 1
+                        Found = _Domain.GetConcepts(Line.Substring(i, Len))
                     End While
-                    Snt.Member.Add(New Phrase(Line.Substring(i, Len), _Domain.GetConcepts(Line.Substring(i, Len))))
+                    Snt.Member.Add(New Phrase(Line.Substring(i, Len), Found))
                     i += Len
                 End If
             End While
