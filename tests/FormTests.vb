@@ -74,6 +74,7 @@ Public Class FormTests
     <Fact>
     Public Sub ContentAnalysisCancelledInTheDialogSavesNothing()
         Answering(Sub() Assert.False(Node("000000FF00").ContentAnanlysis()), DialogResult.Yes, Nothing)
+        Assert.Same(Conc("k13"), Node("000000FF00").Key)
         Load()
         Assert.Same(Conc("k13"), Node("000000FF00").Key)
     End Sub

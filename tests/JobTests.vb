@@ -55,6 +55,10 @@ Public Class JobTests
         Assert.Null(Node("0F").Key)
         Assert.Same(Node("0F"), Node("0E").Parent)
         Assert.Equal("0E", Serials(Node("0F").Children))
+        ' A query that fails is shown, and the load reports it.
+        Exec("drop view knownode")
+        Answering(Sub() Assert.False(Tree.DBLoad()), DialogResult.OK)
+        Answering(Sub() Assert.False(Tree.LoadTree()), DialogResult.OK)
     End Sub
 
     <Fact>
@@ -74,8 +78,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub AddChildSavesRootsChildrenAndMembers()
+        Exec("insert into KnowledgeNode values ('示例', '03', '丙', 'k01', 0, '', 1, '')")
+        Load()
         Dim Root As KnowledgeNode = MainModel.Subject.AddChild("饮品", Conc("k06"))
         Assert.Equal("02", Root.Serial)
+        ' The root that filled the gap is kept in order, so the next one goes after the others.
+        Assert.Equal("04", MainModel.Subject.GetRootSerial())
         Dim RedJuice As New MeanBind(MainModel.MainDomain, Conc("k10"), Conc("k07"))
         Assert.Equal("020000", Root.AddChild("红果汁", True, RedJuice).Serial)
         Assert.Equal("02FF00", Root.AddChild("茶", False, Conc("k12")).Serial)
@@ -84,19 +92,23 @@ Public Class JobTests
         Assert.Equal(New Object() {Node("020000")}, MainModel.Subject.GetAssoc(Conc("k10")).AssocList.ToArray)
         Assert.Equal(New Object() {Node("020000")}, MainModel.Subject.GetAssoc(Conc("k07")).AssocList.ToArray)
         Assert.Null(MainModel.Subject.GetAssoc(Conc("k12")))
+        ' The subject list stays in the order that loading searches it in.
+        Dim Sorted As ArrayList = MainModel.Subject.SubjectList.Clone
+        Sorted.Sort()
+        Assert.Equal(Serials(Sorted), Serials(MainModel.Subject.SubjectList))
         Assert.True(RedJuice.DBSave(Nothing, True))
         Load()
-        Assert.Equal("00 01 02", Serials(MainModel.Subject.Root))
+        Assert.Equal("00 01 02 03", Serials(MainModel.Subject.Root))
         Assert.Equal("020000", Serials(Node("02").Children))
         Assert.Equal("02FF00 02FF01", Serials(Node("02").Member))
         Assert.Equal(RedJuice.ToString, Node("020000").Key.ToString)
         ' A serial that another caller stored first: rolled back, nothing added.
-        Exec("insert into KnowledgeNode values ('示例', '03', '丙', 'k01', 0, '', 1, '')")
+        Exec("insert into KnowledgeNode values ('示例', '04', '丙', 'k01', 0, '', 1, '')")
         Exec("insert into KnowledgeNode values ('示例', '020001', '丁', 'k01', 0, '02', 0, '')")
         Dim Count As Integer = MainModel.Subject.SubjectList.Count
         Assert.Null(MainModel.Subject.AddChild("戊", Conc("k01")))
         Assert.Null(Node("02").AddChild("戊", True, Conc("k01")))
-        Assert.Equal("00 01 02", Serials(MainModel.Subject.Root))
+        Assert.Equal("00 01 02 03", Serials(MainModel.Subject.Root))
         Assert.Equal("020000", Serials(Node("02").Children))
         Assert.Equal(Count, MainModel.Subject.SubjectList.Count)
     End Sub
@@ -122,6 +134,11 @@ Public Class JobTests
         Assert.Equal("000000FF00", Serials(Node("000000").Member))
         Assert.Same(Node("000000"), Node("0000000000").Parent)
         Assert.Same(Node("0000000000"), Node("00000000000000").Parent)
+        ' The moved node takes its parent's serial at once, so the children stay in order.
+        Trans = MainModel.MainServer.Database.BeginTransaction
+        Assert.True(Node("01").ChangeRelation(Node("01FF00"), True, Trans))
+        Trans.Commit()
+        Assert.Equal("010000 010001", Serials(Node("01").Children))
     End Sub
 
     <Fact>

@@ -92,5 +92,6 @@ Public Class RuleTests
             Assert.Equal(New Object() {Node}, Tree.GetAssoc(C).AssocList.ToArray)
         Next
         Assert.Null(Tree.GetAssoc(He))
+        Assert.True(Tree.AssocSubjectList.Contains(New AssocSubjects(Red)))
     End Sub
 End Class

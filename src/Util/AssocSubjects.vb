@@ -35,9 +35,9 @@ Namespace Util
         End Property
 
         ''' <summary>
-        ''' Declared Overloads, so calls through an Object reference still reach Object.Equals.
+        ''' Overrides Object.Equals, so ArrayList.Contains, IndexOf and Remove compare by Concept.
         ''' </summary>
-        Public Overloads Function Equals(ByVal Obj As Object) As Boolean
+        Public Overrides Function Equals(ByVal Obj As Object) As Boolean
             If TypeOf (Obj) Is AssocSubjects Then
                 Return _Concept.Equals(CObj(DirectCast(Obj, AssocSubjects)._Concept))
             Else

@@ -57,10 +57,10 @@ Namespace Util
         End Property
 
         ''' <summary>
-        ''' Declared Overloads, so Object-typed callers still get Object.Equals; a Nothing Subject
-        ''' throws here.
+        ''' Overrides Object.Equals, so collections compare by Subject too; a Nothing Subject throws
+        ''' here.
         ''' </summary>
-        Public Overloads Function Equals(ByVal Obj As Object) As Boolean
+        Public Overrides Function Equals(ByVal Obj As Object) As Boolean
             If TypeOf (Obj) Is ConcBase Then
                 Return Me._Subject.Equals(DirectCast(Obj, ConcBase)._Subject)
             Else

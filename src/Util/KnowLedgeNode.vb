@@ -346,6 +346,7 @@ Public Class KnowledgeNode
                 _Member.Sort()
             End If
             MainModel.Subject.SubjectList.Add(KnowN)
+            MainModel.Subject.SubjectList.Sort()
             ' Concept keys are not passed to AssocObject.
             If Not TypeOf Child Is Concept Then
                 MainModel.Subject.AssocObject(Child, KnowN)
@@ -365,12 +366,12 @@ Public Class KnowledgeNode
         sn.Relation = Rel
         If Rel Then
             _Member.Remove(sn)
-            sn.Serial = GetChildSerial()
+            sn.Serial = Serial + GetChildSerial()
             _Children.Add(sn)
             _Children.Sort()
         Else
             _Children.Remove(sn)
-            sn.Serial = GetMemberSerial()
+            sn.Serial = Serial + GetMemberSerial()
             _Member.Add(sn)
             _Member.Sort()
         End If
@@ -646,9 +647,7 @@ Public Class KnowledgeNode
                 ' the recursion.
                 If msg = MsgBoxResult.Cancel Then Return False
                 If msg = MsgBoxResult.Yes Then
-                    ' The concept is removed from the domain before the dialog opens, so it is
-                    ' already gone even if the dialog is cancelled.
-                    MainModel.MainDomain.RemoveConcept(Conc)
+                    ' The concept leaves the domain only once the change is committed.
                     Dim Frm As New frmCompound
                     Frm.SubjectText = _Name
                     Select Case Frm.ShowDialog
@@ -672,6 +671,7 @@ Public Class KnowledgeNode
                             End If
                             If DBUpdate(MainModel.MainDomain, Trans) Then
                                 Trans.Commit()
+                                MainModel.MainDomain.RemoveConcept(Conc)
                             Else
                                 Trans.Rollback()
                                 MsgBox("更新出错!")

@@ -72,12 +72,14 @@ Public Class KnowledgeTree
         cld.Serial = NodePsi
         Dim trans As SqlClient.SqlTransaction
         trans = MainModel.MainServer.Database.BeginTransaction
-        ' The node joins _Root and _SubjectList only after the commit. A failed save is rolled
-        ' back and returns Nothing, and both lists stay unchanged.
+        ' The node joins _Root and _SubjectList, both kept sorted by serial, only after the commit.
+        ' A failed save is rolled back and returns Nothing, and both lists stay unchanged.
         If (cld.DBSave(MainModel.MainDomain, trans)) Then
             trans.Commit()
             _Root.Add(cld)
+            _Root.Sort()
             _SubjectList.Add(cld)
+            _SubjectList.Sort()
             Return cld
         Else
             trans.Rollback()
@@ -98,6 +100,7 @@ Public Class KnowledgeTree
             reader = cmd.ExecuteReader()
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
+            Return False
         End Try
         Dim knowNode As KnowledgeNode
         Dim snode As KnowledgeNode
@@ -183,6 +186,7 @@ Public Class KnowledgeTree
             reader = cmd.ExecuteReader()
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
+            Return False
         End Try
         Dim knowNode As KnowledgeNode
         Dim snode As KnowledgeNode
