@@ -18,7 +18,7 @@ Public Class KnowledgeNode
     Private _SemLen As Integer
 
     Private _Attribute As ArrayList
-    Private _KnowledgeTree As knowledgeTree
+    Private _KnowledgeTree As KnowledgeTree
 
     Public Const Epslon As Double = 0.001
     ''' <summary>
