@@ -44,14 +44,11 @@ Public Class KnowledgeNode
         _KnowledgeTree = Tree
         _Attribute = New ArrayList
     End Sub
-    ''' <summary>
-    ''' Uses the same 0.001 tolerance as Epslon.
-    ''' </summary>
     Public Shared Function CompletelyMatch(ByVal Degree As Double) As Boolean
-        Return Math.Abs(Degree - 1) < 0.001
+        Return Math.Abs(Degree - 1) < Epslon
     End Function
     Public Shared Function NoMatch(ByVal Degree As Double) As Boolean
-        Return Math.Abs(Degree) < 0.001
+        Return Math.Abs(Degree) < Epslon
     End Function
     Public ReadOnly Property Synonym() As ArrayList
         Get
