@@ -39,7 +39,7 @@ Namespace Util
         ''' </summary>
         Public Overrides Function Equals(ByVal Obj As Object) As Boolean
             If TypeOf (Obj) Is AssocSubjects Then
-                Return _Concept.Equals(CObj(DirectCast(Obj, AssocSubjects)._Concept))
+                Return _Concept.Equals(DirectCast(Obj, AssocSubjects)._Concept)
             Else
                 Return False
             End If
@@ -47,7 +47,7 @@ Namespace Util
 
         Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
             If TypeOf (obj) Is AssocSubjects Then
-                Return _Concept.CompareTo(CObj(DirectCast(obj, AssocSubjects)._Concept))
+                Return _Concept.CompareTo(DirectCast(obj, AssocSubjects)._Concept)
             Else
                 ' Any other object, including Nothing, reports this entry as the smaller one.
                 Return -1

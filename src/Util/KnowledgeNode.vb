@@ -275,12 +275,7 @@ Public Class KnowledgeNode
     End Function
     Public Function DBDelete(ByVal dm As Domain, ByVal IsAll As Boolean, ByVal Trans As Data.SqlClient.SqlTransaction) As Boolean
         Dim DBStr As String
-        Dim PSerial As String = ""
-        Dim Cnt As Integer = 0
         Dim DBCmd As Data.SqlClient.SqlCommand
-        Dim TmpMB As MeanBind
-        Dim TmpMS As MeanState
-        Dim TmpLG As Connet.Logic
         DBStr = "delete from subjectlist " + " where serial=@serial and domain=@domain"
         Try
             DBCmd = New Data.SqlClient.SqlCommand(DBStr, dm.WhichServer.Database, Trans)
@@ -292,14 +287,11 @@ Public Class KnowledgeNode
                 ' transaction, and its result becomes the return value. Concept keys have no such
                 ' record deleted.
                 If TypeOf _Key Is MeanBind Then
-                    TmpMB = CType(_Key, MeanBind)
-                    Return TmpMB.DBDelete(Trans, True)
+                    Return CType(_Key, MeanBind).DBDelete(Trans, True)
                 ElseIf TypeOf _Key Is MeanState Then
-                    TmpMS = CType(_Key, MeanState)
-                    Return TmpMS.DBDelete(Trans, True)
+                    Return CType(_Key, MeanState).DBDelete(Trans, True)
                 ElseIf TypeOf _Key Is Connet.Logic Then
-                    TmpLG = CType(_Key, Connet.Logic)
-                    Return TmpLG.DBDelete(Trans, True)
+                    Return CType(_Key, Connet.Logic).DBDelete(Trans, True)
                 End If
             End If
         Catch ex As Exception

@@ -87,7 +87,6 @@ Public Class KnowledgeTree
         End If
     End Function
     Public Function DBLoadNode() As Boolean
-        Dim knowTreeName As String = ""
         '参照Knowtree装载树的参数
         Return True
     End Function
@@ -95,7 +94,7 @@ Public Class KnowledgeTree
         Dim cmdstr As String = "select * from knownode "
         Dim cmd As New SqlClient.SqlCommand(cmdstr, _Domain.WhichServer.Database)
         Dim reader As SqlClient.SqlDataReader
-        Dim pos As Integer = 15
+        Dim pos As Integer
         Try
             reader = cmd.ExecuteReader()
         Catch ex As Exception
@@ -105,9 +104,7 @@ Public Class KnowledgeTree
         Dim knowNode As KnowledgeNode
         Dim snode As KnowledgeNode
         Dim parNode As KnowledgeNode
-        Dim connum As Integer
         Dim str As String
-        Dim s() As String
         Dim temSbj As KnowledgeNode
         Dim konreln As String
         Dim irank As Integer
@@ -181,7 +178,7 @@ Public Class KnowledgeTree
         Dim cmd As New SqlClient.SqlCommand(cmdstr, _Domain.WhichServer.Database)
         cmd.Parameters.AddWithValue("@treename", knowTreeName)
         Dim reader As SqlClient.SqlDataReader
-        Dim pos As Integer = 15
+        Dim pos As Integer
         Try
             reader = cmd.ExecuteReader()
         Catch ex As Exception
@@ -191,9 +188,7 @@ Public Class KnowledgeTree
         Dim knowNode As KnowledgeNode
         Dim snode As KnowledgeNode
         Dim parNode As KnowledgeNode
-        Dim connum As Integer
         Dim str As String
-        Dim s() As String
         Dim temSbj As KnowledgeNode
         Dim konreln As String
         Dim irank As Integer
@@ -255,13 +250,10 @@ Public Class KnowledgeTree
         Dim cmd As New SqlClient.SqlDataAdapter(cmdstr, _Domain.WhichServer.Database)
         Dim tbl As New DataTable()
         cmd.Fill(tbl)
-        Dim s As Integer = 0
-        Dim d As Integer
-        Dim c As Integer = tbl.Rows.Count
         ' The tree fields are overwritten on each row and end up holding the last tree. Nodes from
         ' all trees go into the same lists. The loop stops at the first tree whose load returns
         ' False.
-        For d = s To c - 1
+        For d As Integer = 0 To tbl.Rows.Count - 1
             _TreeName = tbl.Rows(d)("treename")
             _TreeDomain = tbl.Rows(d)("domain")
             _CoreTree = tbl.Rows(d)("coretree")

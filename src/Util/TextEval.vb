@@ -46,11 +46,10 @@ Public Class TextEval
         Next
         '计算贡献，计算贡献的次数小于主题的数目，所以有可能提升部分主题的重要性，更新该主题在截获主题集中的位置
 
-        Dim sbc As New SubjectCount '小心这里不能使用new，这样会消耗系统资源。
+        Dim sbc As SubjectCount
         '先按照字符串的长度排序，增强过程产生的新的主题词不会改变该数组的排列次序，较长
         '的字符串代表更细小的概念，代表的概念更重要
         SortByLen()
-        Dim parsc As New SubjectCount '小心这里不能使用new，这样会消耗系统资源。
         Dim tsc As SubjectCount
         Dim c As Single
         Dim clar As New ArrayList
@@ -67,7 +66,6 @@ Public Class TextEval
                 ' Base 0.6 with 3 siblings gives 0.1. Only Base is used, so credit never moves
                 ' past one level.
                 c = sbc.Base / numchi / 2
-                parsc.Subject = sbc.Subject.Parent
                 tsc = FindSubjectCount(_SubjectList, sbc.Subject.Parent)
                 If tsc Is Nothing Then
                     tsc = FindSubjectCount(clar, sbc.Subject.Parent)
@@ -139,7 +137,6 @@ Public Class TextEval
         Dim sentlist As ArrayList = snt.Member.Clone '拷贝语句成份到缓冲主题表中
         Dim subv As Double = 0
         Dim hReadLen As Integer
-        Dim consList As New ArrayList
         Dim conc As Concept
         Dim matchedLen As Integer
         Dim chm As KnowledgeNode
