@@ -46,30 +46,30 @@ Public Class KnowledgeTree
     Public Function GetRootSerial() As String
         Dim k As Integer
         Dim hasgap As Boolean = False
-        Dim psil As Integer
+        Dim index As Integer
         For i As Integer = 0 To _Root.Count - 1
             Dim sn As KnowledgeNode = _Root(i)
             k = Integer.Parse(sn.Serial.Substring(sn.Serial.Length - 2), Globalization.NumberStyles.HexNumber)
             If i <> k Then
-                psil = i
+                index = i
                 hasgap = True
                 Exit For
             End If
         Next
         If hasgap = False Then
-            psil = _Root.Count
+            index = _Root.Count
         End If
-        Dim str As String = Hex(psil)
+        Dim str As String = Hex(index)
         If str.Length = 1 Then
             str = "0" & str
         End If
         Return str
     End Function
     Public Function AddChild(ByVal Subj As String, ByVal Child As Meaning) As KnowledgeNode
-        Dim NodePsi As String
-        NodePsi = GetRootSerial()
+        Dim NewSerial As String
+        NewSerial = GetRootSerial()
         Dim cld As New KnowledgeNode(Subj, Child)
-        cld.Serial = NodePsi
+        cld.Serial = NewSerial
         Dim trans As SqlClient.SqlTransaction
         trans = MainModel.MainServer.Database.BeginTransaction
         ' The node joins _Root and _SubjectList, both kept sorted by serial, only after the commit.
@@ -247,9 +247,9 @@ Public Class KnowledgeTree
     End Function
     Public Function LoadTree() As Boolean
         Dim cmdstr As String = "select * from KnowTree"
-        Dim cmd As New SqlClient.SqlDataAdapter(cmdstr, _Domain.WhichServer.Database)
+        Dim adapter As New SqlClient.SqlDataAdapter(cmdstr, _Domain.WhichServer.Database)
         Dim tbl As New DataTable()
-        cmd.Fill(tbl)
+        adapter.Fill(tbl)
         ' The tree fields are overwritten on each row and end up holding the last tree. Nodes from
         ' all trees go into the same lists. The loop stops at the first tree whose load returns
         ' False.

@@ -52,7 +52,7 @@ Public Class TextEval
         SortByLen()
         Dim tsc As SubjectCount
         Dim c As Single
-        Dim clar As New ArrayList
+        Dim contributedParents As New ArrayList
         Dim numchi As Integer
         For i As Integer = 0 To _SubjectList.Count - 1
             sbc = _SubjectList(i)
@@ -68,12 +68,12 @@ Public Class TextEval
                 c = sbc.Base / numchi / 2
                 tsc = FindSubjectCount(_SubjectList, sbc.Subject.Parent)
                 If tsc Is Nothing Then
-                    tsc = FindSubjectCount(clar, sbc.Subject.Parent)
+                    tsc = FindSubjectCount(contributedParents, sbc.Subject.Parent)
                     If tsc Is Nothing Then
                         tsc = New SubjectCount(sbc.Subject.Parent)
                         tsc.Naive = False
                         tsc.Contributed = c
-                        clar.Add(tsc)
+                        contributedParents.Add(tsc)
                     Else
                         tsc.Contributed += c
                     End If
@@ -84,7 +84,7 @@ Public Class TextEval
         Next
         ' Parents found only through contribution are appended after the loop, so they pass
         ' nothing on to their own parents.
-        For Each sc As SubjectCount In clar
+        For Each sc As SubjectCount In contributedParents
             _SubjectList.Add(sc)
         Next
         '计算相关性
@@ -132,46 +132,46 @@ Public Class TextEval
     End Function
     '检查句子中包含的主题
     Private Sub CheckSentenceSubject(ByVal snt As Sentence)
-        Dim srean As New SubjectCount
+        Dim probe As New SubjectCount
         ' The clone keeps snt.Member intact while elements are removed.
         Dim sentlist As ArrayList = snt.Member.Clone '拷贝语句成份到缓冲主题表中
         Dim subv As Double = 0
         Dim hReadLen As Integer
         Dim conc As Concept
         Dim matchedLen As Integer
-        Dim chm As KnowledgeNode
-        Dim oe As SubjectCount
+        Dim matchSubject As KnowledgeNode
+        Dim sc As SubjectCount
         Dim pos As Integer
         Dim lci As Integer
         Dim phr As Phrase
         hReadLen = 1
-        chm = Nothing
+        matchSubject = Nothing
         Do While sentlist.Count > 0
             If TypeOf sentlist(0) Is Phrase Then
                 phr = CType(sentlist(0), Phrase)
-                chm = Nothing
+                matchSubject = Nothing
                 hReadLen = 0
                 subv = 0 '最初的起引导作用的主题词
                 For Each conc In phr.Meaning
                     Dim assocs As AssocSubjects = MainModel.GetSubject(conc)
                     If Not (assocs Is Nothing) Then
-                        For Each kuosp As KnowledgeNode In assocs.AssocList
+                        For Each sn As KnowledgeNode In assocs.AssocList
 
                             matchedLen = 0 '记录第一条关联语义的最大长度
                             Dim eva As Double
-                            eva = kuosp.IsRelative(sentlist, matchedLen)
+                            eva = sn.IsRelative(sentlist, matchedLen)
 
                             If KnowledgeNode.CompletelyMatch(eva) Then
                                 subv = eva
                                 hReadLen = matchedLen
-                                chm = kuosp
+                                matchSubject = sn
                                 Exit For
                             ElseIf KnowledgeNode.NoMatch(eva) Then
                                 'noop
                             Else
                                 If eva > subv Then
                                     subv = eva
-                                    chm = kuosp
+                                    matchSubject = sn
                                     hReadLen = matchedLen
                                 End If
                             End If
@@ -182,23 +182,23 @@ Public Class TextEval
                     End If
                 Next
                 '对于任何一个Phrase，如果没有找到与之关联的主体，删除它
-                If chm Is Nothing Then
+                If matchSubject Is Nothing Then
                     If sentlist.Count > 0 Then
                         sentlist.RemoveAt(0)
                     End If
                 Else
 
-                    srean.Subject = chm
-                    ' srean is one probe reused for every lookup. Only its Subject changes.
-                    pos = _SubjectList.BinarySearch(srean)
+                    probe.Subject = matchSubject
+                    ' probe is one SubjectCount reused for every lookup. Only its Subject changes.
+                    pos = _SubjectList.BinarySearch(probe)
                     If pos >= 0 Then
-                        oe = _SubjectList(pos)
-                        oe.Base += subv
+                        sc = _SubjectList(pos)
+                        sc.Base += subv
                     Else
                         pos = Not (pos)
-                        oe = New SubjectCount(chm)
-                        oe.Base = subv
-                        _SubjectList.Insert(pos, oe)
+                        sc = New SubjectCount(matchSubject)
+                        sc.Base = subv
+                        _SubjectList.Insert(pos, sc)
                     End If
 
 
