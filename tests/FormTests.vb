@@ -1,5 +1,6 @@
 ''' <summary>
-''' The jobs on Windows Forms controls and dialogs, against the stand-in, under Xvfb.
+''' Showing, searching and content analysis on Windows Forms controls and dialogs, against the
+''' stand-in, under Xvfb.
 ''' </summary>
 Public Class FormTests
     Inherits StandIn

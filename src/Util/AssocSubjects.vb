@@ -17,7 +17,7 @@ Namespace Util
         End Sub
 
         ''' <summary>
-        ''' Концепт в списке ассоциаций
+        ''' The concept whose associated subjects this entry lists.
         ''' </summary>
         Public ReadOnly Property Concept() As Connet.Concept
             Get
@@ -26,7 +26,7 @@ Namespace Util
         End Property
 
         ''' <summary>
-        ''' Список ассоциаций
+        ''' The subjects associated with the concept.
         ''' </summary>
         Public ReadOnly Property AssocList() As ArrayList
             Get

@@ -45,7 +45,7 @@ Namespace Util
             End Set
         End Property
         ''' <summary>
-        ''' Суммарный уровень отношения к базовому концепту
+        ''' The total degree of relation to the base concept.
         ''' </summary>
         Public Property Coefficient() As Single
             Get

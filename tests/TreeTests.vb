@@ -1,8 +1,8 @@
 ''' <summary>
-''' The jobs that read and write the tree, through the library as a host calls it, against the
-''' stand-in.
+''' Parsing a text, and reading and writing the tree, through the library as a host calls it,
+''' against the stand-in.
 ''' </summary>
-Public Class JobTests
+Public Class TreeTests
     Inherits StandIn
 
     Private Shared Function Words(ByVal Snt As Sentence) As String
